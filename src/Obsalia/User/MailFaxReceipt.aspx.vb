@@ -160,14 +160,14 @@ Public Class Obsalia_User_MailFaxReceipt
 
 #Region " Page Event Handlers "
 
-    Protected Sub Obsalia_User_OnlineReceipt_Error(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Error
+    Protected Sub Obsalia_User_MailFaxReceipt_Error(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Error
         Dim objErr As Exception = Server.GetLastError
         ' PageName is set before SendErrorEmail so the mail names this page.
         MinoLix.Framework.Diagnostics.CurrentContext.PageName = "Obsalia/User/MailFaxReceipt.aspx"
         MinoLix.Framework.Diagnostics.CurrentContext.SendErrorEmail(objErr)
     End Sub
 
-    Protected Sub Obsalia_User_OnlineReceipt_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Protected Sub Obsalia_User_MailFaxReceipt_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         Me.membershipPresenter = New MembershipPresenter(Me)
         Me.receiptPresenter = New ReceiptPresenter(Me)
         Me.impressionPresenter = New ImpressionPresenter(Me)
