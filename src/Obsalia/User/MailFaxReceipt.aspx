@@ -15,7 +15,7 @@
   <p><asp:Label ID="lblBarCode" runat="server" /></p>
   <p>Fax your documents to <asp:Label ID="lblFaxNumber" runat="server" />
     or mail them to PO Box <asp:Label ID="lblPoBox" runat="server" />.</p>
-  <p><asp:HyperLink ID="lnkPriintPage" runat="server" NavigateUrl="#" Text="Print this page" /></p>
+  <p><asp:HyperLink ID="lnkPrintPage" runat="server" NavigateUrl="#" Text="Print this page" /></p>
   <asp:ImageButton ID="btnObsaliaReview" runat="server" ImageUrl="~/Images/ObsaliaReview256x163.jpg"
     AlternateText="Tire reviews" OnClick="btnTrackAd_Click" />
 </form>

@@ -25,7 +25,7 @@ Public Class Obsalia_User_MailFaxReceipt
     Protected WithEvents lblBarCode As Global.System.Web.UI.WebControls.Label
     Protected WithEvents Image2 As Global.System.Web.UI.WebControls.Image
     Protected WithEvents Image4 As Global.System.Web.UI.WebControls.Image
-    Protected WithEvents lnkPriintPage As Global.System.Web.UI.WebControls.HyperLink
+    Protected WithEvents lnkPrintPage As Global.System.Web.UI.WebControls.HyperLink
     Protected WithEvents Image5 As Global.System.Web.UI.WebControls.Image
     Protected WithEvents Image6 As Global.System.Web.UI.WebControls.Image
     Protected WithEvents lblFaxNumber As Global.System.Web.UI.WebControls.Label
@@ -192,7 +192,7 @@ Public Class Obsalia_User_MailFaxReceipt
         If Request.IsAuthenticated Then
 
             ' Returning false stops the link from navigating after the print dialog opens.
-            Me.lnkPriintPage.Attributes.Add("onclick", "window.print(); return false;")
+            Me.lnkPrintPage.Attributes.Add("onclick", "window.print(); return false;")
 
             ' Profile values of zero or below are stored as 0.
             If Profile.CartID > 0 Then
