@@ -196,13 +196,13 @@ Public Class Obsalia_User_MailFaxReceipt
 
             ' Profile values of zero or below are stored as 0.
             If Profile.CartID > 0 Then
-                Me.CartID = Integer.Parse(CStr(Profile.CartID))
+                Me.CartID = Profile.CartID
             Else
                 Me.CartID = 0
             End If
 
             If Profile.SubmissionID > 0 Then
-                Me.SubmissionID = Integer.Parse(CStr(Profile.SubmissionID))
+                Me.SubmissionID = Profile.SubmissionID
             Else
                 Me.SubmissionID = 0
             End If
@@ -217,7 +217,7 @@ Public Class Obsalia_User_MailFaxReceipt
                 If pageLoadCount = 0 Then
                     ' The last two arguments are 1, 0 here and 0, 1 in the click handler, so views
                     ' and clicks are logged separately for the same banner image.
-                    Me.impressionPresenter.AddAdImpression(Convert.ToInt16(1), Profile.UserName.ToString, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 1, 0)
+                    Me.impressionPresenter.AddAdImpression(1, Profile.UserName, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 1, 0)
                     pageLoadCount = 1
                     ' _isBannerTracked is read straight after AddAdImpression; when False the user
                     ' is sent to the error page.
@@ -327,7 +327,7 @@ Public Class Obsalia_User_MailFaxReceipt
     ''' No Handles clause is given, so this runs only if the markup wires it to the button.
     ''' </summary>
     Protected Sub btnTrackAd_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs)
-        Me.impressionPresenter.AddAdImpression(Convert.ToInt16(1), Profile.UserName.ToString, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 0, 1)
+        Me.impressionPresenter.AddAdImpression(1, Profile.UserName, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 0, 1)
         If _isBannerTracked Then
             ' Passing False lets the click handler finish and the response complete before the
             ' browser follows the redirect.
